@@ -1,11 +1,11 @@
-Imports LANTAVIA.Interfaces
+Imports ICS.Interfaces
 Imports System.Windows.Forms
 Imports Multilingual
 Imports LogSystem
 
 Imports DevExpress.XtraEditors
 Imports DevExpress.XtraBars
-Imports LANTAVIA_DX_Controls
+Imports ICS_DX_Controls
 
 Public Interface IHandler
 
@@ -35,7 +35,7 @@ Public Interface IHandler
     ''' </summary>
     Property MsgHistoryHolder() As TextBox
     Property MessageHolderDevExpress() As BarStaticItem
-    Property MsgHistoryHolderDevExpress() As LANTAVIA_DX_Memobox
+    Property MsgHistoryHolderDevExpress() As ICS_DX_Memobox
     ''' <summary>
     ''' MessageHistory is read and written as an array. GetMessageHistory is read-only and returns a
     ''' single string.

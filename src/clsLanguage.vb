@@ -4,6 +4,7 @@ Imports System.Globalization
 '''   Class clsLanguage
 ''' </summary>
 Public Class clsLanguage
+  Implements ILanguage
 
   Private _iCurrentLanguageID As Integer
   Private _iDefaultLanguageID As Integer
@@ -21,7 +22,7 @@ Public Class clsLanguage
 
 #Region "Public Properties"
 
-  Public Property CurrentLanguageID() As Integer
+  Public Property CurrentLanguageID() As Integer Implements ILanguage.CurrentLanguageID
     Get
       Return _iCurrentLanguageID
     End Get
@@ -30,7 +31,7 @@ Public Class clsLanguage
     End Set
   End Property
 
-  Public Property RTL() As Boolean 'Right-To-Left Reading
+  Public Property RTL() As Boolean Implements ILanguage.RTL 'Right-To-Left Reading
     Get
       Return _bRTL
     End Get
@@ -39,7 +40,7 @@ Public Class clsLanguage
     End Set
   End Property
 
-  Public Property DefaultLanguageID() As Integer
+  Public Property DefaultLanguageID() As Integer Implements ILanguage.DefaultLanguageID
     Get
       Return _iDefaultLanguageID
     End Get
@@ -48,7 +49,7 @@ Public Class clsLanguage
     End Set
   End Property
 
-  Public Property PreviousCulture() As CultureInfo
+  Public Property PreviousCulture() As CultureInfo Implements ILanguage.PreviousCulture
     Get
       Return _cltPreviousCulture
     End Get
@@ -57,7 +58,7 @@ Public Class clsLanguage
     End Set
   End Property
 
-  Public Property CurrentCulture() As CultureInfo
+  Public Property CurrentCulture() As CultureInfo Implements ILanguage.CurrentCulture
     Get
       Return _cltCurrentCulture
     End Get
