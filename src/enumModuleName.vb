@@ -45,7 +45,7 @@ Public Class Pop3Mail
             ' when the stream closes, makes Substring throw ArgumentOutOfRangeException instead of
             ' Pop3Exception.
             If sResponse.Substring(0, 3) <> "+OK" Then
-                Throw New Pop3Exception(Response())
+                Throw New Pop3Exception(sResponse)
             End If
 
             'Clients sends Username
