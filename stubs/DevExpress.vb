@@ -149,7 +149,7 @@ Namespace DevExpress.XtraEditors
                     Case MessageBoxIcon.Exclamation : icon = SystemIcons.Exclamation
                     Case MessageBoxIcon.Information : icon = SystemIcons.Information
                 End Select
-                Dim picIcon As New PictureBox With {.Image = icon?.ToBitmap, .Size = New Size(32, 32), .Visible = icon IsNot Nothing}
+                Dim picIcon As New PictureBox With {.Image = icon?.ToBitmap, .AccessibleName = args.ImageOptions.MessageBoxIcon.ToString, .Size = New Size(32, 32), .Visible = icon IsNot Nothing}
                 Dim lblText As New Label With {.Text = args.Text, .AutoSize = True, .MaximumSize = New Size(500, 0),
                                                .Margin = New Padding(10, 8, 10, 10)}
                 Dim chkDoNotShow As New CheckBox With {.Text = "Do not show this message again", .AutoSize = True,

@@ -94,6 +94,13 @@ Public Class DatabaseTests
     End Sub
 
     <Fact>
+    Public Sub J4_SuppressedQuestionIsLoggedNotShown()
+        Assert.Equal(CType(Nothing, MsgBoxResult), _hdl.Msg_Handler("Delete all?", MsgBoxStyle.YesNo))
+        Dim rows = _server.Query("SELECT Error FROM ErrorLog WHERE Source = 'Msg_Handler'")
+        Assert.Equal("Version 1.2.3" & vbCrLf & "Delete all?", Assert.Single(rows.Rows.Cast(Of DataRow)).Item(0))
+    End Sub
+
+    <Fact>
     Public Sub StoppedServer_LogErrorFailsAndErrHandlerStillRecords()
         Dim hdl As Handler = NewHandler("Server=127.0.0.1," & SqlServerFixture.FreePort() & ";Encrypt=False;Connect Timeout=2;Pooling=False")
         Assert.False(hdl.LogError("Source", "text"))
