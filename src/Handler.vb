@@ -411,8 +411,8 @@ Public Class Handler
     End Sub
 
     Public Sub Err_HandlerCSharp(ByVal sSource As String, ByVal excErr As Exception)
-        ' Passes sSource through unchanged. Err_Handler looks two stack frames up only when
-        ' sSource is the literal text Err_HandlerCSharp.
+        ' Passes sSource through unchanged. Err_Handler sees this method as its caller and
+        ' looks one stack frame further up for the real one.
         Err_Handler(sSource, excErr)
     End Sub
 
@@ -457,7 +457,7 @@ Public Class Handler
             Dim sf As New StackFrame(1)
             Dim LineNumber As Integer = -1
 
-            If (sSource = "Err_HandlerCSharp") Then
+            If (sf.GetMethod().Name = "Err_HandlerCSharp") Then
                 ' Calls routed through Err_HandlerCSharp add one frame, so the real caller is
                 ' two frames up.
                 sf = New StackFrame(2)

@@ -46,10 +46,11 @@ Public Class DatabaseTests
     <Fact>
     Public Sub J3_LogErrorCutsTheSourceAndStoresQuotesLiterally()
         Dim sSource As String = "'" & New String("s"c, 299)
-        Assert.True(_hdl.LogError(sSource, "it's ""quoted""; DROP TABLE ErrorLog"))
+        Dim sError As String = "it's ""quoted""; DROP TABLE ErrorLog" & New String("e"c, 5000)
+        Assert.True(_hdl.LogError(sSource, sError))
         Dim rows = _server.Query("SELECT Source, Error, LogWhen FROM ErrorLog WHERE Source LIKE '''s%'")
         Assert.Equal(sSource.Substring(0, 250), rows.Rows(0)("Source"))
-        Assert.Equal("Version 1.2.3" & vbCrLf & "it's ""quoted""; DROP TABLE ErrorLog", rows.Rows(0)("Error"))
+        Assert.Equal("Version 1.2.3" & vbCrLf & sError, rows.Rows(0)("Error"))
         Assert.InRange(CDate(rows.Rows(0)("LogWhen")), Now.AddMinutes(-1), Now.AddMinutes(1))
     End Sub
 
@@ -91,6 +92,25 @@ Public Class DatabaseTests
         Assert.True(_hdl.IsReleaseDatabase())
         _server.Query("UPDATE SystemInfo SET IsReleaseDatabase = NULL")
         Assert.False(_hdl.IsReleaseDatabase())
+    End Sub
+
+    <Fact>
+    Public Sub J2_PlainErrorIsLoggedToErrorLog()
+        _hdl.Err_Handler("Import", "File missing")
+        Dim rows = _server.Query("SELECT Error FROM ErrorLog WHERE Source = 'Import'")
+        Assert.Equal("Version 1.2.3" & vbCrLf & "File missing", Assert.Single(rows.Rows.Cast(Of DataRow)).Item(0))
+    End Sub
+
+    <Fact>
+    Public Sub FailingQuery_IsReportedWithTheServersError()
+        _server.Query("ALTER TABLE SysMessage_ML RENAME TO SysMessage_ML_Away")
+        Try
+            Assert.Equal("", _hdl.GetMLMessage("SAVED"))
+        Finally
+            _server.Query("ALTER TABLE SysMessage_ML_Away RENAME TO SysMessage_ML")
+        End Try
+        Assert.IsType(Of Microsoft.Data.SqlClient.SqlException)(_hdl.DatabaseObject.GetErrorException)
+        Assert.Contains("no such table: SysMessage_ML", _hdl.GetMessageHistory)
     End Sub
 
     <Fact>

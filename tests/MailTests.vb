@@ -56,11 +56,14 @@ Public Class MailTests
 
     <Fact>
     Public Sub J11_OverrideReceiverGetsTheMailAlone()
-        Using mail As New clsMail("127.0.0.1", _servers.SmtpPort) With {.OverrideReceiver = "tester@example.com"}
-            Assert.True(mail.SendMail("Test", "Original body", "from@example.com", "to@example.com", "cc@example.com", "bcc@example.com", False))
+        Using mail As New clsMail("127.0.0.1", _servers.SmtpPort) With {.OverrideReceiver = "tester@example.com", .From = "prop@example.com"}
+            Assert.True(mail.SendMail("Test", "Original body", "arg@example.com", "to@example.com", "cc@example.com", "bcc@example.com"))
         End Using
         Dim sMail As String = Assert.Single(FetchAndDeleteAll())
         Assert.Contains("X-RcptTo: tester@example.com" & vbCrLf, sMail)
+        Assert.Contains("X-MailFrom: prop@example.com" & vbCrLf, sMail)
+        Assert.Contains("text/html", sMail)
+        Assert.Contains("Receiver: [to@example.com]<BR>", sMail)
         Assert.DoesNotContain("Cc:", sMail)
         Dim iBlock As Integer = sMail.IndexOf("Original Email Sender/Receiver")
         Assert.InRange(iBlock, 0, sMail.IndexOf("Receiver: [to@example.com]"))

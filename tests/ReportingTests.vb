@@ -68,6 +68,19 @@ Public Class ReportingTests
         Assert.Equal("", hdl.GetMessageHistory)
     End Sub
 
+    Private Sub SaveOrder(hdl As Handler, iOrderID As Integer)
+        hdl.Err_HandlerCSharp("SaveOrder", New Exception("Order locked"))
+    End Sub
+
+    <Fact>
+    Public Sub J1_ErrHandlerCSharpExpandsItsCallersName()
+        Dim sLogFile As String = Path.GetTempFileName()
+        SaveOrder(New Handler("Test", False, bWriteToLogFile:=True, sErrorLogFileName:=sLogFile), 1)
+        Dim sLog As String = File.ReadAllText(sLogFile)
+        File.Delete(sLogFile)
+        Assert.Contains("ReportingTests.SaveOrder(hdl,iOrderID) ", sLog)
+    End Sub
+
     <Fact>
     Public Sub J1_TestingModeThrowsAndSuppressedMessagesOnlyRecord()
         Dim hdl As New Handler("Test", False) With {.TestingMode = True}
