@@ -79,12 +79,7 @@ Namespace DevExpress.XtraEditors
     ''' </summary>
     Public Class XtraMessageShowingArgs
         Inherits EventArgs
-        Public ReadOnly Property Form As Form
         Public ReadOnly Property Buttons As New Hashtable
-
-        Public Sub New(frm As Form)
-            Form = frm
-        End Sub
     End Class
 
     Public Class XtraMessageBoxArgs
@@ -168,7 +163,7 @@ Namespace DevExpress.XtraEditors
                 End Select
                 frm.Controls.Add(layout)
 
-                Dim showing As New XtraMessageShowingArgs(frm)
+                Dim showing As New XtraMessageShowingArgs
                 Dim btnDefault As SimpleButton = Nothing
                 For Each drButton As DialogResult In If(args.Buttons, {DialogResult.OK})
                     Dim btn As New SimpleButton With {.Text = drButton.ToString, .DialogResult = drButton}
