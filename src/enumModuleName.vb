@@ -74,7 +74,7 @@ Public Class Pop3Mail
     End Sub
 
     ''' <summary>
-    ''' Sends QUIT and requires "+OK".
+    ''' Sends QUIT, closes the connection and requires "+OK".
     ''' </summary>
     Public Sub Disconnect()
         Try
@@ -86,6 +86,7 @@ Public Class Pop3Mail
             Write( sRequest)
             'Receive
             sResponse = Response()
+            Close()
             If sResponse.Substring(0, 3) <> "+OK" Then
                 Throw New Pop3Exception(sResponse)
             End If
@@ -134,7 +135,9 @@ Public Class Pop3Mail
 
     ''' <summary>
     ''' Returns a new object with the number and size copied from rhs, and leaves rhs unchanged. It
-    ''' sends RETR with that number and appends every line up to ".".
+    ''' sends RETR with that number and appends every line up to ".", less the dot that the server
+    ''' puts before a line that starts with one. A connection that closes before "." raises
+    ''' Pop3Exception.
     ''' </summary>
     public Function Retrieve( ByVal rhs As Pop3Message) As Pop3Message
        try
@@ -155,6 +158,8 @@ Public Class Pop3Mail
             While true
                 sResponse = Response()
                 If sResponse = "." & vbCrLf  Then Exit While
+                If sResponse = "" Then Throw New Pop3Exception("Connection closed before the end of the message")
+                If sResponse.StartsWith(".") Then sResponse = sResponse.Substring(1)
                 ' Lines are appended with their CRLF, so message keeps the line breaks of the
                 ' mail.
                 reply.message &=  sResponse
@@ -217,6 +222,8 @@ Public Class Pop3Mail
             While true
                 Dim rnrn(1) As Byte
                 If netStream.Read( rnrn, 0, 1) = 1 Then
+                    ' A line longer than the buffer doubles it.
+                    If loop1 > UBound(byteBuffer) Then ReDim Preserve byteBuffer(2 * loop1 - 1)
                     byteBuffer( loop1) = rnrn(0)
                     loop1 +=1
                     ' The LF is stored before the loop exits, so callers can compare against "." &

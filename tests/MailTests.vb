@@ -105,4 +105,30 @@ Public Class MailTests
         listener.Stop()
     End Sub
 
+    <Fact>
+    Public Sub J12_RetrieveReadsLongLinesAndReportsAClosedConnection()
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim sLong As New String("x"c, 3000)
+        listener.AcceptTcpClientAsync().ContinueWith(
+            Sub(t)
+                Using client = t.Result, reader As New StreamReader(client.GetStream()),
+                      writer As New StreamWriter(client.GetStream()) With {.AutoFlush = True, .NewLine = vbCrLf}
+                    writer.WriteLine("+OK ready")
+                    For Each sReply As String In {"+OK", "+OK", "+OK" & vbCrLf & sLong & vbCrLf & ".", "+OK" & vbCrLf & "cut off"}
+                        reader.ReadLine()
+                        writer.WriteLine(sReply)
+                    Next
+                End Using
+            End Sub)
+        Using pop As New Pop3Mail
+            pop.Connect("127.0.0.1", "alice", "secret", CType(listener.LocalEndpoint, IPEndPoint).Port)
+            Assert.Equal(sLong & vbCrLf, pop.Retrieve(New Pop3Mail.Pop3Message With {.number = 1}).message)
+            Dim retrieval = Task.Run(Function() pop.Retrieve(New Pop3Mail.Pop3Message With {.number = 2}))
+            Dim ex = Assert.Throws(Of AggregateException)(Sub() retrieval.Wait(10000))
+            Assert.IsType(Of Pop3Mail.Pop3Exception)(ex.InnerException)
+        End Using
+        listener.Stop()
+    End Sub
+
 End Class
