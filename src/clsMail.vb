@@ -185,8 +185,8 @@ Public Class clsMail
 
 			sFrom = sFrom.Replace(";", ",")
 			sTo = sTo.Replace(";", ",")
-			sCCTo = sCCTo.Replace(";", ",")
-			sBCCTo = sBCCTo.Replace(";", ",")
+			If Not IsNothing(sCCTo) Then sCCTo = sCCTo.Replace(";", ",")
+			If Not IsNothing(sBCCTo) Then sBCCTo = sBCCTo.Replace(";", ",")
 			_sReplyTo = _sReplyTo.Replace(";", ",")
 
 			' Port 25 or below 1 uses the host-only constructor and the client's default port.

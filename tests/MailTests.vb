@@ -71,13 +71,15 @@ Public Class MailTests
     End Sub
 
     <Fact>
-    Public Sub J11_MissingSenderOrReceiverIsReportedNotSent()
+    Public Sub J11_OnlyMissingSenderOrReceiverStopsTheMail()
         Using mail As New clsMail("127.0.0.1", _servers.SmtpPort)
             Assert.False(mail.SendMail("Test", "Body", "", "to@example.com"))
             Assert.Equal("From email cannot be empty.", mail.ErrorException.Message)
             Assert.False(mail.SendMail("Test", "Body", "from@example.com", " "))
             Assert.Equal("Receiver email cannot be empty.", mail.ErrorException.Message)
+            Assert.True(mail.SendMail("No copies", "Body", "from@example.com", "to@example.com", Nothing, Nothing))
         End Using
+        Assert.Contains("Subject: No copies", Assert.Single(FetchAndDeleteAll()))
     End Sub
 
     <Fact>
