@@ -24,7 +24,7 @@ Public Class Handler
 
     Private _MessageHolderDevExpress As BarStaticItem = Nothing
 
-    Private WithEvents tmrCleaner As New System.Timers.Timer
+    Private WithEvents tmrCleaner As New System.Windows.Forms.Timer ' ticks on the UI thread
     Private _MsgHistoryHolder As TextBox = Nothing
     Private _MsgHistoryHolderDevExpress As ICS_DX_Controls.ICS_DX_Memobox = Nothing
 
@@ -333,7 +333,7 @@ Public Class Handler
     End Property
 #End Region
 
-    Private Sub tmrCleaner_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles tmrCleaner.Elapsed
+    Private Sub tmrCleaner_Elapsed(ByVal sender As Object, ByVal e As System.EventArgs) Handles tmrCleaner.Tick
         Try
             ' Clean the status bar after given time
             CleanStatusBar()

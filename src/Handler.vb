@@ -43,10 +43,11 @@ Public Class Handler
 
     ''' <summary>
     ''' Clears the status-bar caption once per message: ShowMsgOnStatusBar restarts it, and its
-    ''' Elapsed handler clears the caption and turns the timer off again. WithEvents is what
-    ''' wires tmrCleaner_Elapsed to it.
+    ''' Tick handler clears the caption and turns the timer off again. WithEvents is what
+    ''' wires tmrCleaner_Elapsed to it. A Windows Forms timer ticks on the thread that enabled
+    ''' it, the UI thread, so the caption and the boxes are never touched from another thread.
     ''' </summary>
-    Private WithEvents tmrCleaner As New System.Timers.Timer
+    Private WithEvents tmrCleaner As New System.Windows.Forms.Timer
 
     Private _MsgHistoryHolder As TextBox = Nothing
     Private _MsgHistoryHolderDevExpress As ICS_DX_Memobox = Nothing
@@ -399,7 +400,7 @@ Public Class Handler
     ''' Event that set the statusbar msg holder back to an empty string.
     ''' It is set to clean the statusbar a few seconds after each use
     ''' </summary>
-    Private Sub tmrCleaner_Elapsed(ByVal sender As System.Object, ByVal e As System.Timers.ElapsedEventArgs) Handles tmrCleaner.Elapsed
+    Private Sub tmrCleaner_Elapsed(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tmrCleaner.Tick
         ' Runs each time the interval passes while the timer is enabled. Turning the timer off
         ' here makes it fire once per message, until ShowMsgOnStatusBar enables it again.
         Try

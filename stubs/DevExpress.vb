@@ -23,27 +23,19 @@ End Namespace
 Namespace DevExpress.XtraBars
 
     ''' <summary>
-    ''' A status-bar text item that sits on a StatusStrip. Caption may be set from a timer thread; the
-    ''' label text then follows on the strip's own thread.
+    ''' A status-bar text item that sits on a StatusStrip; Caption is the label's text.
     ''' </summary>
     Public Class BarStaticItem
         Inherits ToolStripStatusLabel
-
-        Private _sCaption As String = ""
 
         Public Property AllowHtmlText As DevExpress.Utils.DefaultBoolean
 
         Public Property Caption As String
             Get
-                Return _sCaption
+                Return Text
             End Get
             Set(value As String)
-                _sCaption = value
-                If Owner IsNot Nothing AndAlso Owner.IsHandleCreated AndAlso Owner.InvokeRequired Then
-                    Owner.BeginInvoke(Sub() Text = _sCaption)
-                Else
-                    Text = value
-                End If
+                Text = value
             End Set
         End Property
 

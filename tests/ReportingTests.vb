@@ -121,11 +121,15 @@ Public Class ReportingTests
     End Sub
 
     <Fact>
-    Public Sub J4_CleanerTimerClearsTheStatusBar()
+    Public Sub J4_CleanerTimerClearsTheStatusBarOnTheUIThread()
         Dim hdl As New Handler("Test", False, iCleanerInterval:=100) With {.MessageHolderDevExpress = New BarStaticItem}
         hdl.Msg_Handler("Saved")
-        Assert.Equal("Saved", hdl.MessageHolderDevExpress.Caption)
         Threading.Thread.Sleep(500)
+        Assert.Equal("Saved", hdl.MessageHolderDevExpress.Caption)
+        For i As Integer = 1 To 10
+            Application.DoEvents()
+            Threading.Thread.Sleep(50)
+        Next
         Assert.Equal("", hdl.MessageHolderDevExpress.Caption)
     End Sub
 
