@@ -575,14 +575,18 @@ Public Class Handler
             ' insert fails. In those cases the error goes to the Windows Application event log
             ' under the source "ICS".
             If Not LogError(sSource, sMessage) Then
-                If Not EventLog.SourceExists("ICS", ".") Then
-                    ' Creating an event source needs administrative rights. If that fails, the
-                    ' catch below reports it.
-                    EventLog.CreateEventSource(New EventSourceCreationData("ICS", "Application"))
-                End If
+                Try
+                    If Not EventLog.SourceExists("ICS", ".") Then
+                        ' Creating an event source needs administrative rights. If that fails,
+                        ' the event log is skipped and the message is still recorded and shown.
+                        EventLog.CreateEventSource(New EventSourceCreationData("ICS", "Application"))
+                    End If
 
-                Dim el As New EventLog("Application", ".", "ICS")
-                el.WriteEntry(sSource & vbCrLf & My.Application.Info.DirectoryPath & sMessage, EventLogEntryType.Error)
+                    Using el As New EventLog("Application", ".", "ICS")
+                        el.WriteEntry(sSource & vbCrLf & My.Application.Info.DirectoryPath & sMessage, EventLogEntryType.Error)
+                    End Using
+                Catch exLog As Exception
+                End Try
             End If
 
             sMSG &= sMessage

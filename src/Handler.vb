@@ -640,16 +640,22 @@ Public Class Handler
 
             ' When the database log cannot be written, for instance because no database object
             ' is set yet, the message goes to the Windows Application event log under the ICS
-            ' source instead. That source is created on first use.
+            ' source instead. That source is created on first use. Without the rights for that,
+            ' the event log is skipped and the message is still recorded and shown below.
             If (LogError(sSource, sMessage) = False) Then
 
-                If Not EventLog.SourceExists("ICS") Then
-                    EventLog.CreateEventSource(New EventSourceCreationData("ICS", "Application"))
-                End If
-                Dim log As New EventLog("Application", ".", "ICS")
+                Try
+                    If Not EventLog.SourceExists("ICS") Then
+                        EventLog.CreateEventSource(New EventSourceCreationData("ICS", "Application"))
+                    End If
+                    Using log As New EventLog("Application", ".", "ICS")
 
-                log.WriteEntry(sSource & vbCrLf &
-                My.Application.Info.DirectoryPath & sMessage, EventLogEntryType.Error)
+                        log.WriteEntry(sSource & vbCrLf &
+                        My.Application.Info.DirectoryPath & sMessage, EventLogEntryType.Error)
+
+                    End Using
+                Catch ex As Exception
+                End Try
 
             End If
 
@@ -673,8 +679,7 @@ Public Class Handler
             End If
 
         Catch e As Exception
-            ' Any failure, including one from the event-log write, ends up here and is
-            ' reported without calling Err_Handler again.
+            ' Any failure ends up here and is reported without calling Err_Handler again.
             _sMessageHistory = _sMessageHistory & vbCrLf & MethodBase.GetCurrentMethod.Name & ":" & e.Message
             If (_bWriteToLogFile = True) Then
 

@@ -118,6 +118,18 @@ Public Class ReportingTests
         Dim entries = New EventLog("Application").Entries.Cast(Of EventLogEntry)
         Assert.Contains(entries, Function(e) e.Source = "ICS" AndAlso e.Message.StartsWith("Startup" & vbCrLf) AndAlso e.Message.EndsWith(sText))
         Assert.StartsWith(vbCrLf & sText & " (Line: ", hdl.GetMessageHistory)
+
+        ' An event log that cannot be written (here a store below a plain file) still lets the message through.
+        Dim sEventLogType As String = Environment.GetEnvironmentVariable("MONO_EVENTLOG_TYPE")
+        Dim sFile As String = Path.GetTempFileName()
+        Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", "local:" & sFile & "/events")
+        Try
+            hdl.Err_Handler("Startup", "No event log")
+        Finally
+            Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", sEventLogType)
+            File.Delete(sFile)
+        End Try
+        Assert.StartsWith(vbCrLf & "No event log (Line: ", hdl.GetMessageHistory)
     End Sub
 
     <Fact>
