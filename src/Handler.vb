@@ -981,9 +981,10 @@ Public Class Handler
                 sSQL &= " AS [Description] "
                 sSQL &= " FROM "
                 sSQL &= " [SysMessage] AS [M] LEFT JOIN [SysMessage_ML] AS [M_ML] "
-                sSQL &= " ON M.ID = M_ML.SysMessageID "
-                sSQL &= " WHERE M_ML.LanguageID = " & _Language.CurrentLanguageID & " "
-                sSQL &= " AND M.[Name] = " & _db.Str2SQL(sMsgName)
+                ' Here too the language test is part of the join, in the parentheses that Access
+                ' asks for, so a message with no translation still returns its default description.
+                sSQL &= " ON (M.ID = M_ML.SysMessageID AND M_ML.LanguageID = " & _Language.CurrentLanguageID & ") "
+                sSQL &= " WHERE M.[Name] = " & _db.Str2SQL(sMsgName)
             End If
 
             ' The result is read from the first row of the table named Table, the name a

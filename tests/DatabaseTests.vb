@@ -72,7 +72,27 @@ Public Class DatabaseTests
         Assert.Equal("Deleted 4", _hdl.GetMLMessage("DELETED", "4"))
         _hdl.Language.CurrentLanguageID = 3
         Assert.Equal("Geloescht 4", _hdl.GetMLMessage("DELETED", "4"))
+        _hdl.DatabaseObject = New AccessDatabase(_server.ConnectionString)
+        Assert.Equal("Geloescht 4", _hdl.GetMLMessage("DELETED", "4"))
+        _hdl.Language.CurrentLanguageID = 2
+        Assert.Equal("Deleted 4", _hdl.GetMLMessage("DELETED", "4"))
     End Sub
+
+    ''' <summary>
+    ''' The same connector, reporting itself as an Access database, so that the Handler writes its Access SQL.
+    ''' </summary>
+    Private Class AccessDatabase
+        Inherits ICS.SqlDatabase
+        Implements ICS.Interfaces.IDatabaseInterface
+
+        Public Sub New(sConnectionString As String)
+            MyBase.New(sConnectionString)
+        End Sub
+
+        Public Shadows Function GetDatabaseType() As String Implements ICS.Interfaces.IDatabaseInterface.GetDatabaseType
+            Return "Access"
+        End Function
+    End Class
 
     <Fact>
     Public Sub J7_GenerateMLFieldStatementFollowsLangComboReadOnce()
