@@ -1114,9 +1114,9 @@ Public Class Handler
                 strFieldNameAs = strFieldName
             End If
 
-            ' When the flag is Yes, the plain base-table column is returned and no translation
+            ' When the flag is No, the plain base-table column is returned and no translation
             ' table is used.
-            If _iLanguageComboShown = YesNoType.Yes Then
+            If _iLanguageComboShown = YesNoType.No Then
                 'don't bother generating all the ML join stuff, just output the original field name
                 strStatement = "[" & strDefaultTable & "].[" & strFieldName & "] AS " & strFieldNameAs & ", " & vbCrLf
                 Return strStatement

@@ -1083,10 +1083,10 @@ Public Class Handler
                 sAlias = strFieldName
             End If
 
-            If _iLanguageComboShown = 1 Then
-                ' When the cached setting equals 1, the translated column is skipped and the
-                ' default column is returned as is, for example [FUL].[Description] AS
-                ' Description with a trailing comma and line break.
+            If _iLanguageComboShown = ICS.Enums.YesNoType.No Then
+                ' Without the language combo only one language is in use, so the translated
+                ' column is skipped and the default column is returned as is, for example
+                ' [FUL].[Description] AS Description with a trailing comma and line break.
                 strReturnVal = "[" & strDefaultTable & "].[" & strFieldName & "] AS " & sAlias & ", " & vbCrLf
                 Return strReturnVal
             End If

@@ -96,11 +96,11 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub J7_GenerateMLFieldStatementFollowsLangComboReadOnce()
-        _server.Query("DELETE FROM Param; INSERT INTO Param (Param, Code, FlagField1) VALUES ('SYS_PREFERENCES', 'LANGCOMBO', 0)")
+        _server.Query("DELETE FROM Param; INSERT INTO Param (Param, Code, FlagField1) VALUES ('SYS_PREFERENCES', 'LANGCOMBO', 1)")
         Assert.Equal(" CASE WHEN [FUL_ML].ID IS NULL  THEN " & vbCrLf & "   [FUL].[Description] " & vbCrLf & "  ELSE " & vbCrLf &
                      "   [FUL_ML].[Description] " & vbCrLf & " END AS [Description], " & vbCrLf,
                      _hdl.GenerateMLFieldStatement("Description", "FUL", "FUL_ML"))
-        _server.Query("UPDATE Param SET FlagField1 = 1")
+        _server.Query("UPDATE Param SET FlagField1 = 0")
         Assert.StartsWith(" CASE WHEN", _hdl.GenerateMLFieldStatement("Description", "FUL", "FUL_ML"))
         Assert.Equal("[FUL].[Description] AS Descr, " & vbCrLf,
                      NewHandler(_server.ConnectionString).GenerateMLFieldStatement("Description", "FUL", "FUL_ML", "Descr"))
