@@ -70,6 +70,7 @@ Public Class clsRegistry
                ' The stored registry type follows the runtime type of Value, so an Integer is
                ' stored as a DWORD and a String as a string.
                oSubkey.SetValue(sValueName, Value)
+               oSubkey.Close()
 
                Return True
 
@@ -121,6 +122,7 @@ Public Class clsRegistry
                If Not IsNothing(oSubkey) Then
                    'get the value of the specified value name
                    sValue = CStr(oSubkey.GetValue(sValueName))
+                   oSubkey.Close()
                End If
 
            Catch ex As Exception
