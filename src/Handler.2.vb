@@ -80,12 +80,14 @@ Public Class Handler
                 .Enabled = True
             End With
 
-            _bWriteToLogFile = bWriteToLogFile
-            If _bWriteToLogFile Then
+            If bWriteToLogFile Then
                 ' The log processor exists only in file-logging mode. Every caller of
                 ' WriteToErrorLogFile checks _bWriteToLogFile first.
                 _LogProcessor = New LogSystem.Processor(sErrorLogFileName)
             End If
+            ' Set after the processor exists, so a handler whose processor failed still shows
+            ' its errors.
+            _bWriteToLogFile = bWriteToLogFile
 
             _sApplicationVersion = sApplicationVersion
 
@@ -405,15 +407,16 @@ Public Class Handler
 
             Dim iLineNumber As Integer = -1
 
-            Dim trError As StackTrace = New StackTrace(excErr, True)
-
             ' Try to get source code line number where error occurred.
-            If trError.FrameCount > 0 Then
-                ' Frame 0 of the exception trace is where it was thrown. GetFileLineNumber gives 0
-                ' when no debug symbols are present, and iLineNumber stays -1 when the trace has
-                ' no frames.
-                Dim sfFrame As StackFrame = trError.GetFrame(0)
-                iLineNumber = sfFrame.GetFileLineNumber
+            If excErr IsNot Nothing Then
+                Dim trError As StackTrace = New StackTrace(excErr, True)
+                If trError.FrameCount > 0 Then
+                    ' Frame 0 of the exception trace is where it was thrown. GetFileLineNumber gives 0
+                    ' when no debug symbols are present, and iLineNumber stays -1 when there is no
+                    ' exception or its trace has no frames.
+                    Dim sfFrame As StackFrame = trError.GetFrame(0)
+                    iLineNumber = sfFrame.GetFileLineNumber
+                End If
             End If
 
             If excErr Is Nothing OrElse _
@@ -563,9 +566,9 @@ Public Class Handler
 
 
             ' Try to get source code line number where error occurred.
-            If trError.FrameCount > 0 Then
-                ' Frame 0 of a fresh stack trace is this method itself, not the caller.
-                Dim sfFrame As StackFrame = trError.GetFrame(0)
+            If trError.FrameCount > 1 Then
+                ' Frame 0 of a fresh stack trace is this method itself; frame 1 is the caller.
+                Dim sfFrame As StackFrame = trError.GetFrame(1)
                 iLineNumber = sfFrame.GetFileLineNumber
             End If
 
@@ -797,7 +800,29 @@ Public Class Handler
 
 
         Try
+            ' Checked before the lookup, which needs the database.
+            If _db Is Nothing Then
+                If _bWriteToLogFile Then
+                    WriteToErrorLogFile(MethodBase.GetCurrentMethod().Name, "Database object has not been set")
+                Else
+                    If Not _bSuppressMessages Then MsgBox("Database object has not been set", MsgBoxStyle.Exclamation)
+                End If
+                Exit Function
+            End If
+
             Dim sMessage As String = GetMLMessage(sMsgName)
+
+            ' If text find is "&&"
+            ' (meant for a single "&" to show up in the message text)
+            ' replace it with a special character, Chr(255), and
+            ' then remove all other '&'s (they're only there for hotkey translations)
+            ' Then finally convert the Chr(255) back to a '&'
+            sMessage = sMessage.Replace("&&", Chr(255))
+            ' Variables are put in after this, so an "&" inside a passed value stays. Any Chr(255)
+            ' already in the text also comes out as "&". For example, "Save && E&xit" becomes
+            ' "Save & Exit".
+            sMessage = sMessage.Replace("&", "")
+            sMessage = sMessage.Replace(Chr(255), "&")
 
             ''''''''''''''''''''''''''''''''''''''''''''''''''
             ' 4. Replace message if variables were passed
@@ -809,18 +834,6 @@ Public Class Handler
                 sMessage = sMessage.Replace("%V" & i + 1 & "%", sVariableData(i))
             Next
 
-            ' If text find is "&&"
-            ' (meant for a single "&" to show up in the message text)
-            ' replace it with a special character, Chr(255), and
-            ' then remove all other '&'s (they're only there for hotkey translations)
-            ' Then finally convert the Chr(255) back to a '&'
-            sMessage = sMessage.Replace("&&", Chr(255))
-            ' Variables have already been put in, so an "&" inside a passed value is removed too
-            ' unless it was doubled. Any Chr(255) already in the text also comes out as "&". For
-            ' example, "Save && E&xit" becomes "Save & Exit".
-            sMessage = sMessage.Replace("&", "")
-            sMessage = sMessage.Replace(Chr(255), "&")
-
             ''''''''''''''''''''''''''''''''''''''''''''''''''
             ' Messages should be displayed in either a status
             ' bar or by Message box depending on the
@@ -828,14 +841,6 @@ Public Class Handler
             ' then message should be displayed in STATUS BAR
             ' otherwise message should be displayed in MESSAGEBOX
             ''''''''''''''''''''''''''''''''''''''''''''''''''
-            If _db Is Nothing Then
-                If _bWriteToLogFile Then
-                    WriteToErrorLogFile(MethodBase.GetCurrentMethod().Name, "Database object has not been set")
-                Else
-                    If Not _bSuppressMessages Then MsgBox("Database object has not been set", MsgBoxStyle.Exclamation)
-                End If
-                Exit Function
-            End If
 
             ' When no text was found, the message name itself is shown.
             If sMessage = "" Then

@@ -133,13 +133,15 @@ Public Class Handler
                 .Enabled = True
             End With
 
-            _bWriteToLogFile = bWriteToLogFile
-
-            If (_bWriteToLogFile = True) Then
+            If (bWriteToLogFile = True) Then
                 ' Only file-logging handlers get a processor; WriteToErrorLogFile is reached
                 ' only when _bWriteToLogFile is True.
                 _LogProcessor = New LogSystem.Processor(sErrorLogFileName)
             End If
+
+            ' Set after the processor exists, so a handler whose processor failed still shows
+            ' its errors.
+            _bWriteToLogFile = bWriteToLogFile
 
             _sApplicationVersion = sApplicationVersion
 
@@ -629,8 +631,9 @@ Public Class Handler
             Dim LineNumber As Integer = -1
             Dim sTrace As New StackTrace(True)
 
-            If (sTrace.FrameCount > 0) Then
-                Dim sFrame As StackFrame = sTrace.GetFrame(0)
+            ' Frame 0 is this method; frame 1 is its caller.
+            If (sTrace.FrameCount > 1) Then
+                Dim sFrame As StackFrame = sTrace.GetFrame(1)
                 LineNumber = sFrame.GetFileLineNumber
             End If
 
@@ -865,24 +868,9 @@ Public Class Handler
         Dim sMsg As String
         Try
 
-            ' GetMLMessage is called without variable data here; the placeholders are filled
-            ' in the loop below. Placeholders are 1-based: with sVariableData holding 5, the
-            ' text Saved %V1% rows becomes Saved 5 rows.
-            sMsg = GetMLMessage(sMsgName)
-            For i = 0 To sVariableData.Length - 1
-                sMsg = sMsg.Replace("%V" & (i + 1) & "%", sVariableData(i))
-            Next
-
-            ' Ampersands follow caption rules: a doubled && becomes one literal &, and a
-            ' single & is dropped, so &Save && Exit turns into Save & Exit. Any ÿ already in
-            ' the text also comes out as &, because ÿ holds the doubled ampersands during the
-            ' swap.
-            sMsg = sMsg.Replace("&&", "ÿ")
-            sMsg = sMsg.Replace("&", "")
-            sMsg = sMsg.Replace("ÿ", "&")
-
             ' With no database set, the notice about it is reported in place of the message,
-            ' and the function returns the default result.
+            ' before the lookup that needs the database, and the function returns the default
+            ' result.
             If _db Is Nothing Then
 
                 If (_bWriteToLogFile = True) Then
@@ -899,6 +887,22 @@ Public Class Handler
 
                 Exit Function
             End If
+
+            ' GetMLMessage is called without variable data here; the placeholders are filled
+            ' in the loop below. Placeholders are 1-based: with sVariableData holding 5, the
+            ' text Saved %V1% rows becomes Saved 5 rows.
+            sMsg = GetMLMessage(sMsgName)
+
+            ' Ampersands in the message text follow caption rules: a doubled && becomes one
+            ' literal &, and a single & is dropped, so &Save && Exit turns into Save & Exit.
+            ' Any ÿ already in the text also comes out as &, because ÿ holds the doubled
+            ' ampersands during the swap. The variable data is put in after, so its & stay.
+            sMsg = sMsg.Replace("&&", "ÿ")
+            sMsg = sMsg.Replace("&", "")
+            sMsg = sMsg.Replace("ÿ", "&")
+            For i = 0 To sVariableData.Length - 1
+                sMsg = sMsg.Replace("%V" & (i + 1) & "%", sVariableData(i))
+            Next
 
             ' An empty translation falls back to the message name itself, so a missing
             ' SysMessage row still shows something.
