@@ -116,14 +116,14 @@ Public Class Pop3Mail
                 ' The comparison includes CRLF, because Response keeps the line ending.
                 If sResponse = "." & vbCrLf  Then Exit While
                 Dim m As New Pop3Message
-                Dim sSeps() As String
+                Dim sParts() As String
                 Dim cSeps() As Char = " ".ToCharArray()
 
                 ' For "1 1200" plus CRLF, the parts are "1" and "1200" plus CRLF. Integer.Parse
                 ' accepts trailing CR and LF as white space, so bytes becomes 1200.
-                sSeps = sResponse.Split(cSeps)
-                m.number = Integer.Parse(sSeps(0))
-                m.bytes = Integer.Parse(sSeps(1))
+                sParts = sResponse.Split(cSeps)
+                m.number = Integer.Parse(sParts(0))
+                m.bytes = Integer.Parse(sParts(1))
                 m.retrieved = false
                 lstMessages.Add( m)
             End While
@@ -171,14 +171,12 @@ Public Class Pop3Mail
     End Function
 
     ''' <summary>
-    ''' Encodes the text as ASCII, so non-ASCII characters become "?". GetBytes replaces the
-    ''' 1024-byte array, so the whole message is written whatever its length.
+    ''' Encodes the text as ASCII, so non-ASCII characters become "?".
     ''' </summary>
     Private Sub Write( ByVal message As String)
         Try
             Dim aEncoding As New System.Text.ASCIIEncoding
-            Dim byteBuffer(1023) as Byte
-            byteBuffer = aEncoding.GetBytes( message)
+            Dim byteBuffer As Byte() = aEncoding.GetBytes( message)
             Dim netStream As NetworkStream = GetStream()
             netStream.Write( byteBuffer, 0, byteBuffer.Length)
             ' The debug trace hides the password.
@@ -218,22 +216,22 @@ Public Class Pop3Mail
             Dim aEncoding As New System.Text.ASCIIEncoding
             Dim byteBuffer(1023) As Byte
             Dim netStream As NetworkStream = GetStream()
-            Dim loop1 As Integer = 0
+            Dim iLength As Integer = 0
             While true
-                Dim rnrn(1) As Byte
-                If netStream.Read( rnrn, 0, 1) = 1 Then
+                Dim byteRead(0) As Byte
+                If netStream.Read( byteRead, 0, 1) = 1 Then
                     ' A line longer than the buffer doubles it.
-                    If loop1 > UBound(byteBuffer) Then ReDim Preserve byteBuffer(2 * loop1 - 1)
-                    byteBuffer( loop1) = rnrn(0)
-                    loop1 +=1
+                    If iLength > UBound(byteBuffer) Then ReDim Preserve byteBuffer(2 * iLength - 1)
+                    byteBuffer( iLength) = byteRead(0)
+                    iLength +=1
                     ' The LF is stored before the loop exits, so callers can compare against "." &
                     ' vbCrLf.
-                    If rnrn(0) = 10 Then Exit While
+                    If byteRead(0) = 10 Then Exit While
                 Else
                     Exit While
                 End If
             End While
-            sResponse = aEncoding.GetString( byteBuffer, 0, loop1)
+            sResponse = aEncoding.GetString( byteBuffer, 0, iLength)
             Debug.WriteLine( "READ:" & sResponse)
         Catch ex As Exception
             Throw ex
