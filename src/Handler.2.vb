@@ -335,14 +335,14 @@ Public Class Handler
     End Property
 #End Region
 
-    Private Sub tmrCleaner_Elapsed(ByVal sender As Object, ByVal e As System.EventArgs) Handles tmrCleaner.Tick
+    Private Sub tmrCleaner_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles tmrCleaner.Tick
         Try
             ' Clean the status bar after given time
             CleanStatusBar()
             ' One-shot: the timer stays off until the next status message turns it on again.
             tmrCleaner.Enabled = False
         Catch ex As Exception
-            Err_Handler("tmrCleaner_Elapsed", ex)
+            Err_Handler("tmrCleaner_Tick", ex)
         End Try
     End Sub
 

@@ -1,4 +1,3 @@
-Imports System.Timers
 Imports System.Reflection
 Imports System.ComponentModel
 Imports System.Windows.Forms
@@ -44,7 +43,7 @@ Public Class Handler
     ''' <summary>
     ''' Clears the status-bar caption once per message: ShowMsgOnStatusBar restarts it, and its
     ''' Tick handler clears the caption and turns the timer off again. WithEvents is what
-    ''' wires tmrCleaner_Elapsed to it. A Windows Forms timer ticks on the thread that enabled
+    ''' wires tmrCleaner_Tick to it. A Windows Forms timer ticks on the thread that enabled
     ''' it, the UI thread, so the caption and the boxes are never touched from another thread.
     ''' </summary>
     Private WithEvents tmrCleaner As New System.Windows.Forms.Timer
@@ -402,14 +401,14 @@ Public Class Handler
     ''' Event that set the statusbar msg holder back to an empty string.
     ''' It is set to clean the statusbar a few seconds after each use
     ''' </summary>
-    Private Sub tmrCleaner_Elapsed(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tmrCleaner.Tick
+    Private Sub tmrCleaner_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tmrCleaner.Tick
         ' Runs each time the interval passes while the timer is enabled. Turning the timer off
         ' here makes it fire once per message, until ShowMsgOnStatusBar enables it again.
         Try
             CleanStatusBar()
             tmrCleaner.Enabled = False
         Catch ex As Exception
-            Err_Handler("tmrCleaner_Elapsed", ex, MsgBoxStyle.Critical)
+            Err_Handler("tmrCleaner_Tick", ex, MsgBoxStyle.Critical)
         End Try
     End Sub
 
@@ -711,7 +710,7 @@ Public Class Handler
         ' is no database, no connection could be made, or anything throws.
         Try
             Dim strSQL As String
-            Dim iRows As Boolean = False
+            Dim bResult As Boolean = False
 
             'if we can't get at the database, get out of here
             If _db Is Nothing Then Return False
@@ -763,10 +762,10 @@ Public Class Handler
                     objCmd.Parameters.AddWithValue("@Source", sSource)
                     objCmd.ExecuteNonQuery()
                     ' Set once ExecuteNonQuery returns, whatever row count it reports.
-                    iRows = True
+                    bResult = True
                 End Using
             End Using
-            Return iRows
+            Return bResult
 
         Catch e As Exception
             ' Failures here are reported straight to the file or a box; going through
@@ -1244,7 +1243,7 @@ Public Class Handler
 
         ' The VB MsgBoxStyle value is split into the three WinForms pieces the DevExpress box
         ' uses: buttons, icon and default button.
-        Dim msgBoxButtonsVB As MessageBoxButtons = TranslateMsgBoxStyleToXtraMessageBoxStyle(mbStyle)
+        Dim msgBoxButtons As MessageBoxButtons = TranslateMsgBoxStyleToXtraMessageBoxButtons(mbStyle)
         Dim msgBoxIcon As MessageBoxIcon = TranslateMsgBoxStyleToXtraMessageBoxIcon(mbStyle)
         Dim msgBoxDefaultButton As MessageBoxDefaultButton = TranslateMsgBoxStyleToXtraMessageBoxDefaultButton(mbStyle)
 
@@ -1254,7 +1253,7 @@ Public Class Handler
         args.Text = prompt
         ' A Nothing title, as passed from the Catch paths, leaves the caption unset here.
         args.Caption = title
-        args.Buttons = XtraMessageBox.MessageBoxButtonsToDialogResults(msgBoxButtonsVB)
+        args.Buttons = XtraMessageBox.MessageBoxButtonsToDialogResults(msgBoxButtons)
         args.DoNotShowAgainCheckBoxVisible = isDoNotShow
         args.ButtonAlignment = buttonAlignment
 
@@ -1288,7 +1287,7 @@ Public Class Handler
         Return TranslateDialogResultToMsgBoxResult(dlgResult)
     End Function
 
-    Private Function TranslateMsgBoxStyleToXtraMessageBoxStyle(ByVal mbStyle As MsgBoxStyle) As MessageBoxButtons
+    Private Function TranslateMsgBoxStyleToXtraMessageBoxButtons(ByVal mbStyle As MsgBoxStyle) As MessageBoxButtons
         ' The button values of MsgBoxStyle are codes, not separate bits, so HasFlag matches
         ' overlaps and the order matters. YesNoCancel (3) also contains OkCancel (1) and
         ' AbortRetryIgnore (2), and RetryCancel (5) contains OkCancel and YesNo (4). For
