@@ -15,7 +15,7 @@ Public Class clsMail
   Private _sSMTPServer As String = ""
   Private _iPortNo As Integer = 25
   Private _bEnableSSL As Boolean = False
-  Private _sOverrideReceiever As String
+  Private _sOverrideReceiver As String
   Private _cCredentials As NetworkCredential
   Private _sFrom As String = "", _sReplyTo As String = ""
 
@@ -52,10 +52,10 @@ Public Class clsMail
 
   Public Property OverrideReceiver As String
     Get
-      Return _sOverrideReceiever
+      Return _sOverrideReceiver
     End Get
     Set(ByVal value As String)
-      _sOverrideReceiever = value
+      _sOverrideReceiver = value
     End Set
   End Property
 
@@ -124,7 +124,7 @@ Public Class clsMail
 
 		Try
 
-			Dim _sOverrideMessage As String = ""
+			Dim sOverrideMessage As String = ""
 
 			' A non-empty From property wins over the sFrom argument.
 			If _sFrom <> "" Then sFrom = _sFrom
@@ -137,36 +137,36 @@ Public Class clsMail
 			' Test mode: the original To, CC, BCC and Reply-To are listed at the top of the body,
 			' all mail goes to OverrideReceiver alone, and CC and BCC are dropped. Reply-To is
 			' kept.
-			If _sOverrideReceiever <> "" Then
-				Dim _sLineBREAK As String = ""
+			If _sOverrideReceiver <> "" Then
+				Dim sLineBreak As String = ""
 				If bIsHTMLMail Then
-					_sLineBREAK = "<BR>"
+					sLineBreak = "<BR>"
 				Else
-					_sLineBREAK = vbNewLine
+					sLineBreak = vbNewLine
 				End If
 
-				_sOverrideMessage &= "----------------------------------" & _sLineBREAK
-				_sOverrideMessage &= "  Original Email Sender/Receiver  " & _sLineBREAK
-				_sOverrideMessage &= "----------------------------------" & _sLineBREAK
+				sOverrideMessage &= "----------------------------------" & sLineBreak
+				sOverrideMessage &= "  Original Email Sender/Receiver  " & sLineBreak
+				sOverrideMessage &= "----------------------------------" & sLineBreak
 
-				_sOverrideMessage &= "Receiver: [" & sTo & "]" & _sLineBREAK
-				_sOverrideMessage &= "CC: [" & sCCTo & "]" & _sLineBREAK
-				_sOverrideMessage &= "BCC: [" & sBCCTo & "]" & _sLineBREAK
+				sOverrideMessage &= "Receiver: [" & sTo & "]" & sLineBreak
+				sOverrideMessage &= "CC: [" & sCCTo & "]" & sLineBreak
+				sOverrideMessage &= "BCC: [" & sBCCTo & "]" & sLineBreak
 
 				If _sReplyTo.Trim <> "" Then
-					_sOverrideMessage &= "Reply-To: [" & _sReplyTo & "]" & _sLineBREAK
+					sOverrideMessage &= "Reply-To: [" & _sReplyTo & "]" & sLineBreak
 				End If
 
-				_sOverrideMessage &= _sLineBREAK
+				sOverrideMessage &= sLineBreak
 
-				_sOverrideMessage &= "----------------------------------------------------------------------------------------------------"
-				_sOverrideMessage &= _sLineBREAK & "Original Email Body" & _sLineBREAK
-				_sOverrideMessage &= "----------------------------------------------------------------------------------------------------"
-				_sOverrideMessage &= _sLineBREAK
+				sOverrideMessage &= "----------------------------------------------------------------------------------------------------"
+				sOverrideMessage &= sLineBreak & "Original Email Body" & sLineBreak
+				sOverrideMessage &= "----------------------------------------------------------------------------------------------------"
+				sOverrideMessage &= sLineBreak
 
-				sBody = _sOverrideMessage & sBody
+				sBody = sOverrideMessage & sBody
 
-				sTo = _sOverrideReceiever
+				sTo = _sOverrideReceiver
 
 				sBCCTo = ""
 				sCCTo = ""
@@ -226,8 +226,8 @@ Public Class clsMail
 				.IsBodyHtml = bIsHTMLMail
 
 				If Not IsNothing(objMailAttachment) Then
-					For Each _objAttachment As Attachment In objMailAttachment
-						.Attachments.Add(_objAttachment)
+					For Each objAttachment As Attachment In objMailAttachment
+						.Attachments.Add(objAttachment)
 					Next
 				End If
 			End With
