@@ -31,7 +31,7 @@ Public Class DatabaseTests
     End Sub
 
     <Fact>
-    Public Sub J1_ErrHandlerLogsAnErrorLogRow()
+    Public Sub ErrHandlerLogsAnErrorLogRow()
         SaveCustomer(1, "Bob")
         Dim rows = _server.Query("SELECT * FROM ErrorLog WHERE Source LIKE 'DatabaseTests.SaveCustomer%'")
         Assert.Equal(1, rows.Rows.Count)
@@ -44,7 +44,7 @@ Public Class DatabaseTests
     End Sub
 
     <Fact>
-    Public Sub J3_LogErrorCutsTheSourceAndStoresQuotesLiterally()
+    Public Sub LogErrorCutsTheSourceAndStoresQuotesLiterally()
         Dim sSource As String = "'" & New String("s"c, 299)
         Dim sError As String = "it's ""quoted""; DROP TABLE ErrorLog" & New String("e"c, 5000)
         Assert.True(_hdl.LogError(sSource, sError))
@@ -60,14 +60,14 @@ Public Class DatabaseTests
     End Sub
 
     <Fact>
-    Public Sub J5_MLMsgHandlerRecordsTheTranslatedText()
+    Public Sub MLMsgHandlerRecordsTheTranslatedText()
         AddMessage(1, "SAVED", "Saved %V1% rows", 2, "&Gespeichert: %V1% Zeilen && fertig")
         _hdl.MLMsg_Handler("SAVED", MsgBoxStyle.Information, "5")
         Assert.Equal(vbCrLf & "Gespeichert: 5 Zeilen & fertig", _hdl.GetMessageHistory)
     End Sub
 
     <Fact>
-    Public Sub J6_GetMLMessageFallsBackToTheDefaultText()
+    Public Sub GetMLMessageFallsBackToTheDefaultText()
         AddMessage(2, "DELETED", "Deleted %V1%", 3, "Geloescht %V1%")
         Assert.Equal("Deleted 4", _hdl.GetMLMessage("DELETED", "4"))
         _hdl.Language.CurrentLanguageID = 3
@@ -95,7 +95,7 @@ Public Class DatabaseTests
     End Class
 
     <Fact>
-    Public Sub J7_GenerateMLFieldStatementFollowsLangComboReadOnce()
+    Public Sub GenerateMLFieldStatementFollowsLangComboReadOnce()
         _server.Query("DELETE FROM Param; INSERT INTO Param (Param, Code, FlagField1) VALUES ('SYS_PREFERENCES', 'LANGCOMBO', 1)")
         Assert.Equal(" CASE WHEN [FUL_ML].ID IS NULL  THEN " & vbCrLf & "   [FUL].[Description] " & vbCrLf & "  ELSE " & vbCrLf &
                      "   [FUL_ML].[Description] " & vbCrLf & " END AS [Description], " & vbCrLf,
@@ -107,7 +107,7 @@ Public Class DatabaseTests
     End Sub
 
     <Fact>
-    Public Sub J8_IsReleaseDatabaseReadsSystemInfo()
+    Public Sub IsReleaseDatabaseReadsSystemInfo()
         _server.Query("DELETE FROM SystemInfo; INSERT INTO SystemInfo VALUES (1)")
         Assert.True(_hdl.IsReleaseDatabase())
         _server.Query("UPDATE SystemInfo SET IsReleaseDatabase = NULL")
@@ -115,7 +115,7 @@ Public Class DatabaseTests
     End Sub
 
     <Fact>
-    Public Sub J2_PlainErrorIsLoggedToErrorLog()
+    Public Sub PlainErrorIsLoggedToErrorLog()
         _hdl.Err_Handler("Import", "File missing")
         Dim rows = _server.Query("SELECT Error FROM ErrorLog WHERE Source = 'Import'")
         Assert.Equal("Version 1.2.3" & vbCrLf & "File missing", Assert.Single(rows.Rows.Cast(Of DataRow)).Item(0))
@@ -134,7 +134,7 @@ Public Class DatabaseTests
     End Sub
 
     <Fact>
-    Public Sub J4_SuppressedQuestionIsLoggedNotShown()
+    Public Sub SuppressedQuestionIsLoggedNotShown()
         Assert.Equal(CType(Nothing, MsgBoxResult), _hdl.Msg_Handler("Delete all?", MsgBoxStyle.YesNo))
         Dim rows = _server.Query("SELECT Error FROM ErrorLog WHERE Source = 'Msg_Handler'")
         Assert.Equal("Version 1.2.3" & vbCrLf & "Delete all?", Assert.Single(rows.Rows.Cast(Of DataRow)).Item(0))

@@ -6,7 +6,7 @@ Imports Xunit
 Public Class HandlerTests
 
     <Fact>
-    Public Sub J4_InformationMessagesGoToStatusBarAndHistory()
+    Public Sub InformationMessagesGoToStatusBarAndHistory()
         Dim hdl As New Handler("Test", False)
         hdl.MessageHolderDevExpress = New BarStaticItem
         hdl.MsgHistoryHolderDevExpress = New ICS_DX_Memobox
@@ -24,7 +24,7 @@ Public Class HandlerTests
     End Sub
 
     <Fact>
-    Public Sub J9_AutoClosedBoxAnswersWithTheDefaultButton()
+    Public Sub AutoClosedBoxAnswersWithTheDefaultButton()
         Dim hdl As New Handler("Test", False)
         Dim mbResult As MsgBoxResult = hdl.ShowXtraMessageBox("Continue?", MsgBoxStyle.YesNo Or MsgBoxStyle.DefaultButton2,
                                                               "Test", autoCloseDelayInMilliseconds:=300)

@@ -37,7 +37,7 @@ Public Class MailTests
     End Function
 
     <Fact>
-    Public Sub J11_J12_SentMailArrivesAndIsReadBackOverPop3()
+    Public Sub SentMailArrivesAndIsReadBackOverPop3()
         Dim attachment As New Attachment(New MemoryStream(Text.Encoding.ASCII.GetBytes("attached text")), "notes.txt")
         Using mail As New clsMail("127.0.0.1", _servers.SmtpPort) With {.ReplyTo = "reply@example.com"}
             Assert.True(mail.SendMail("Monthly report", "Body of the report", "from@example.com", "to@example.com",
@@ -55,7 +55,7 @@ Public Class MailTests
     End Sub
 
     <Fact>
-    Public Sub J11_OverrideReceiverGetsTheMailAlone()
+    Public Sub OverrideReceiverGetsTheMailAlone()
         Using mail As New clsMail("127.0.0.1", _servers.SmtpPort) With {.OverrideReceiver = "tester@example.com", .From = "prop@example.com"}
             Assert.True(mail.SendMail("Test", "Original body", "arg@example.com", "to@example.com", "cc@example.com", "bcc@example.com"))
         End Using
@@ -71,7 +71,7 @@ Public Class MailTests
     End Sub
 
     <Fact>
-    Public Sub J11_OnlyMissingSenderOrReceiverStopsTheMail()
+    Public Sub OnlyMissingSenderOrReceiverStopsTheMail()
         Using mail As New clsMail("127.0.0.1", _servers.SmtpPort)
             Assert.False(mail.SendMail("Test", "Body", "", "to@example.com"))
             Assert.Equal("From email cannot be empty.", mail.ErrorException.Message)
@@ -83,7 +83,7 @@ Public Class MailTests
     End Sub
 
     <Fact>
-    Public Sub J12_WrongPasswordRaisesPop3ExceptionWithTheServerLine()
+    Public Sub WrongPasswordRaisesPop3ExceptionWithTheServerLine()
         Using pop As New Pop3Mail
             Dim ex = Assert.Throws(Of Pop3Mail.Pop3Exception)(Sub() pop.Connect("127.0.0.1", "alice", "wrong", _servers.Pop3Port))
             Assert.StartsWith("-ERR", ex.Message)
@@ -91,7 +91,7 @@ Public Class MailTests
     End Sub
 
     <Fact>
-    Public Sub J12_GreetingOtherThanOkIsReported()
+    Public Sub GreetingOtherThanOkIsReported()
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
         Dim server = listener.AcceptTcpClientAsync().ContinueWith(
@@ -108,7 +108,7 @@ Public Class MailTests
     End Sub
 
     <Fact>
-    Public Sub J12_RetrieveReadsLongLinesAndReportsAClosedConnection()
+    Public Sub RetrieveReadsLongLinesAndReportsAClosedConnection()
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
         Dim sLong As New String("x"c, 3000)

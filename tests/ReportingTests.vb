@@ -55,7 +55,7 @@ Public Class ReportingTests
     End Sub
 
     <Fact>
-    Public Sub J1_ErrorsGoToTheLogFileInFileLoggingMode()
+    Public Sub ErrorsGoToTheLogFileInFileLoggingMode()
         Dim sLogFile As String = Path.GetTempFileName()
         Dim hdl As New Handler("Test", False, bWriteToLogFile:=True, sErrorLogFileName:=sLogFile, sApplicationVersion:="2.0") With {.UserID = 5}
         Assert.Empty(BoxesShownDuring(Sub() ThrowAndReport(hdl, "Disk full")))
@@ -73,7 +73,7 @@ Public Class ReportingTests
     End Sub
 
     <Fact>
-    Public Sub J1_ErrHandlerCSharpExpandsItsCallersName()
+    Public Sub ErrHandlerCSharpExpandsItsCallersName()
         Dim sLogFile As String = Path.GetTempFileName()
         SaveOrder(New Handler("Test", False, bWriteToLogFile:=True, sErrorLogFileName:=sLogFile), 1)
         Dim sLog As String = File.ReadAllText(sLogFile)
@@ -82,7 +82,7 @@ Public Class ReportingTests
     End Sub
 
     <Fact>
-    Public Sub J1_TestingModeThrowsAndSuppressedMessagesOnlyRecord()
+    Public Sub TestingModeThrowsAndSuppressedMessagesOnlyRecord()
         Dim hdl As New Handler("Test", False) With {.TestingMode = True}
         Dim ex As New ArgumentException("bad")
         Assert.Same(ex, Assert.Throws(Of ArgumentException)(Sub() hdl.Err_Handler("Source", ex)))
@@ -95,13 +95,13 @@ Public Class ReportingTests
     End Sub
 
     <Fact>
-    Public Sub J1_ErrorBoxShowsTheMessage()
+    Public Sub ErrorBoxShowsTheMessage()
         Dim hdl As New Handler("Test", True)
         Assert.Equal({"OK|" & MessageBoxIcon.Error.ToString}, BoxesShownDuring(Sub() hdl.Err_Handler("Save", New Exception("Timeout"))))
     End Sub
 
     <Fact>
-    Public Sub J5_MLMessageWithoutDatabaseWritesTheNotice()
+    Public Sub MLMessageWithoutDatabaseWritesTheNotice()
         Dim sLogFile As String = Path.GetTempFileName()
         Dim hdl As New Handler("Test", False, bWriteToLogFile:=True, sErrorLogFileName:=sLogFile)
         hdl.MLMsg_Handler("SAVED", MsgBoxStyle.Information)
@@ -111,7 +111,7 @@ Public Class ReportingTests
     End Sub
 
     <Fact>
-    Public Sub J2_PlainErrorWithoutDatabaseGoesToTheEventLog()
+    Public Sub PlainErrorWithoutDatabaseGoesToTheEventLog()
         Dim hdl As New Handler("Test", False) With {.SuppressMessages = True}
         Dim sText As String = "No database " & Guid.NewGuid.ToString
         hdl.Err_Handler("Startup", sText)
@@ -133,7 +133,7 @@ Public Class ReportingTests
     End Sub
 
     <Fact>
-    Public Sub J4_CleanerTimerClearsTheStatusBarOnTheUIThread()
+    Public Sub CleanerTimerClearsTheStatusBarOnTheUIThread()
         Dim hdl As New Handler("Test", False, iCleanerInterval:=100) With {.MessageHolderDevExpress = New BarStaticItem}
         hdl.Msg_Handler("Saved")
         Threading.Thread.Sleep(500)
@@ -146,7 +146,7 @@ Public Class ReportingTests
     End Sub
 
     <Fact>
-    Public Sub J4_HistoryRingKeepsTheLastTwentyOldestFirst()
+    Public Sub HistoryRingKeepsTheLastTwentyOldestFirst()
         Dim hdl As New Handler("Test", False) With {.MessageHolderDevExpress = New BarStaticItem, .MsgHistoryHolderDevExpress = New ICS_DX_Memobox}
         For i As Integer = 1 To 21
             hdl.ShowMsgOnStatusBar("m" & i)
@@ -156,7 +156,7 @@ Public Class ReportingTests
     End Sub
 
     <Fact>
-    Public Sub J9_StylesGiveTheirButtonsAndIcons()
+    Public Sub StylesGiveTheirButtonsAndIcons()
         Dim hdl As New Handler("Test", False)
         Dim cases = {(MsgBoxStyle.YesNoCancel Or MsgBoxStyle.Exclamation, "Yes No Cancel", MessageBoxIcon.Exclamation),
                      (MsgBoxStyle.RetryCancel Or MsgBoxStyle.Critical, "Retry Cancel", MessageBoxIcon.Error),
@@ -171,7 +171,7 @@ Public Class ReportingTests
     End Sub
 
     <Fact>
-    Public Sub J9_DisabledButtonIsDisabledOnTheShownBox()
+    Public Sub DisabledButtonIsDisabledOnTheShownBox()
         Dim hdl As New Handler("Test", False)
         Dim mbResult As MsgBoxResult
         Assert.Equal({"Yes -No|" & MessageBoxIcon.Question.ToString},
@@ -181,7 +181,7 @@ Public Class ReportingTests
     End Sub
 
     <Fact>
-    Public Sub J10_RegistryValuesRoundTrip()
+    Public Sub RegistryValuesRoundTrip()
         Dim hdl As New Handler("Test", False) With {.SuppressMessages = True}
         Dim sKey As String = "Software\CentralHandlerLibraryTests\" & Guid.NewGuid.ToString
         Try
@@ -196,7 +196,7 @@ Public Class ReportingTests
     End Sub
 
     <Fact>
-    Public Sub J13_LanguageFormatsAreKeyedUpperCase()
+    Public Sub LanguageFormatsAreKeyedUpperCase()
         Dim lang As New clsLanguage With {.Formats = New Hashtable, .CurrentLanguageID = 4, .RTL = True}
         Dim hdl As New Handler("Test", False) With {.Language = lang}
         lang.Formats("date") = "dd/MM/yyyy"
